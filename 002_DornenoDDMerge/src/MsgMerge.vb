@@ -315,11 +315,58 @@ Partial Public Class MsgMerge
         End Try
     End Sub
 
+    ''' <summary>
+    ''' Waits while the displayed message is open and not yet saved, and saves the sent message over
+    ''' the template path (m_sOutput).
+    ''' </summary>
+    Private Sub WaitForSending(ByRef oMailItem As Object, ByRef oOutlook As Object)
+        Dim oWaitingForm As WaitingForm = Nothing
+        Try
+            m_oMailItemProperties.Subject = oMailItem.Subject
+            m_oMailItemProperties.OriginalSubject = m_oMailItemProperties.Subject
+            m_oMailItemProperties.SendTo = oMailItem.To
+            m_oMailItemProperties.OriginalTo = m_oMailItemProperties.SendTo
+            m_oMailItemProperties.LastModifiedDateTime = oMailItem.LastModificationTime
+
+            'watch the message and the Sent Items folder (5)
+            Dim oSentFolder As Object = oOutlook.GetNamespace("MAPI").GetDefaultFolder(5)
+            m_MailItem = oMailItem
+            m_SentItems = oSentFolder.Items
+
+            If ShowMsgWarning Then
+                oWaitingForm = WaitingForm.ShowWhileWaiting(GetOutlookMailWindowPosition(oMailItem))
+            End If
+
+            Dim oInspectors As Object = oOutlook.Inspectors
+            Dim oInspector As Object = oMailItem.GetInspector
+            While IsInspector(oInspectors, oInspector) AndAlso Not m_bSaved
+                Application.DoEvents()
+                Thread.Sleep(100)
+            End While
+
+            If Not m_bSaved Then
+                Dim oSentItem As Object = GetSentMailItem(oSentFolder, m_oMailItemProperties.LastModifiedDateTime, m_oMailItemProperties.Subject)
+                If oSentItem IsNot Nothing Then
+                    Trace.WriteLine("Sent mail item found, saving to " + m_sOutput)
+                    oSentItem.SaveAs(m_sOutput, 3)
+                    m_bSaved = True
+                End If
+            End If
+        Catch ex As Exception
+            Trace.Write(ex)
+        End Try
+        If oWaitingForm IsNot Nothing Then
+            oWaitingForm.Close()
+        End If
+        m_MailItem = Nothing
+        m_SentItems = Nothing
+    End Sub
+
     Private Function IsInspector(ByRef oInspectors As Object, ByRef oInspector As Object) As Boolean
         Try
             ' Outlook collections are 1-based, hence 1 To Count.
             For i As Integer = 1 To oInspectors.Count
-                If (oInspectors.Item(i) = oInspector) Then
+                If (oInspectors.Item(i) Is oInspector) Then
                     Return True
                 End If
             Next
@@ -373,7 +420,7 @@ Partial Public Class MsgMerge
         End Try
     End Function
 
-    Private Sub m_MailItem_PropertyChange(Name As String)
+    Private Sub m_MailItem_PropertyChange(Name As String) Handles m_MailItem.PropertyChange
         'Monitor changed recipients in order to create an event when the mail is sent'
         'after changed properties
         Select Case Name
@@ -398,7 +445,7 @@ Partial Public Class MsgMerge
         m_MailItem.SaveAs(m_sOutput, 3)
     End Sub
 
-    Private Sub m_SentItems_ItemAdd(oMailItem As Object)
+    Private Sub m_SentItems_ItemAdd(oMailItem As Object) Handles m_SentItems.ItemAdd
         Try
             Trace.WriteLine("Detected new mail in sent items")
             Dim dtTime As DateTime = Nothing

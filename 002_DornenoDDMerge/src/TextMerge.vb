@@ -213,7 +213,7 @@ Public Class TextMerge
                 PrintBlankLines(swOutput, ttTemplateStruct.PageSetUp.BottomMargin)
             End While
 
-            srData.Close()
+            If srData IsNot Nothing Then srData.Close()
             swOutput.Close()
 
             srData = Nothing
