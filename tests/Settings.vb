@@ -18,11 +18,17 @@ Public Class Settings
 		Return SetValue("SOFTWARE\Dorneno\Settings", sName, sValue)
 	End Function
 
+	''' <summary>Installs a printer on sPort, as Windows keeps it.</summary>
+	Public Function AddPrinter(ByVal sPrinter As String, ByVal sPort As String) As Settings
+		Return SetValue("SYSTEM\CurrentControlSet\Control\Print\Printers\" & sPrinter, "Port", sPort)
+	End Function
+
 	Public Sub Dispose() Implements IDisposable.Dispose
 		For Each aKey As String() In m_aKeys
 			Using oKey As RegistryKey = Registry.LocalMachine.OpenSubKey(aKey(0), True)
 				If oKey IsNot Nothing Then oKey.DeleteValue(aKey(1), False)
 			End Using
+			If aKey(0).Contains("\Printers\") Then Registry.LocalMachine.DeleteSubKeyTree(aKey(0), False)
 		Next
 		Trace.Listeners.Clear()
 	End Sub

@@ -193,7 +193,7 @@ Public Class TextMerge
 
                         swOutput.WriteLine(Space(ttTemplateStruct.PageSetUp.LeftMargin) & sOutputLine & Space(ttTemplateStruct.PageSetUp.RightMargin))
                     Next
-                    PrintBlankLines(swOutput, ttTemplateStruct.PageSetUp.BottomMargin)
+                    PrintBlankLines(swOutput, ttTemplateStruct.LabelSetUp.BottomMargin)
 
                     If bMerge Then
                         If iNoOfBlock < ttTemplateStruct.LabelSetUp.LabelsAcross Then
@@ -261,7 +261,7 @@ Public Class TextMerge
         Dim iPos As Integer
         EvalExpression = String.Empty
         Try
-            iPos = cFuncName.LastIndexOf(" ")
+            iPos = InStrRev(cFuncName, " ")
             If iPos > 0 Then
                 cResult = BuildResult(Mid(cFuncName, iPos + 1), cResult)
                 EvalExpression = Mid(cFuncName, 1, iPos - 1) & " " & cResult
@@ -523,10 +523,10 @@ Public Class TextMerge
         Try
             iFile = FreeFile()
 
-            ValidFile = True
-
             FileOpen(iFile, FileName, OpenMode.Binary, OpenAccess.Read)
             FileGet(iFile, TemplateStruct)
+
+            ValidFile = True
 
             If TemplateStruct.ID <> "TEXTMERGE" Then
                 ValidFile = False
