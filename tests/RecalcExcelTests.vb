@@ -1,3 +1,4 @@
+Imports System.Linq
 Imports Dorneno.DDRecalcExcel
 
 Public Class RecalcExcelTests
@@ -35,6 +36,29 @@ Public Class RecalcExcelTests
 			Assert.Contains("Excel: CalculateFullRebuild", sCalls)
 			Assert.DoesNotContain("Excel: CalculateFull" & vbLf, sCalls)
 		End Using
+	End Sub
+
+	<Fact>
+	Public Sub A_failure_is_shown_and_Excel_still_quits()
+		Dim sFile As String = NewWorkbook()
+		File.SetAttributes(sFile, FileAttributes.ReadOnly)
+		Dim sShown As String = Nothing
+		' Closes the error box, which otherwise waits for the user.
+		Dim tmrClose As New Windows.Forms.Timer()
+		tmrClose.Interval = 200
+		AddHandler tmrClose.Tick, Sub()
+									  For Each oForm As Windows.Forms.Form In Windows.Forms.Application.OpenForms.Cast(Of Windows.Forms.Form).ToArray()
+										  If Not TypeOf oForm Is frmProgress Then
+											  sShown = oForm.Text
+											  oForm.Close()
+										  End If
+									  Next
+								  End Sub
+		tmrClose.Start()
+		Dim sCalls As String = Recalc(sFile)
+		tmrClose.Dispose()
+		Assert.Equal("DDRecalcExcel", sShown)
+		Assert.EndsWith("Excel: CalculateFull" & vbLf & "Excel: Quit" & vbLf, sCalls)
 	End Sub
 
 	<Fact>

@@ -133,4 +133,16 @@ Public Class TextMergeTests
 		DDMerge.Main(New String() {})
 		DDMerge.Main({"/text", "labels.tpl"})
 	End Sub
+
+	<Fact>
+	Public Sub The_log_holds_the_command_line()
+		Dim sLog As String = Path.Combine(Settings.NewFolder(), "merge.log")
+		Using oSettings As New Settings
+			oSettings.SetValue("DDMergeLogfile", sLog)
+			DDMerge.Main(New String() {})
+			Settings.SetShared(GetType(DDMerge), "m_bEnableLogging", False)
+		End Using
+		Dim sDaily As String = Path.Combine(Path.GetDirectoryName(sLog), "merge-" & Date.Now.ToString("yyyyMMdd") & ".log")
+		Assert.Contains("====> " & Environment.CommandLine, File.ReadAllText(sDaily))
+	End Sub
 End Class

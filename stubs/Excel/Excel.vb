@@ -26,16 +26,24 @@ Public Class Workbooks
 	Public Function Open(ByVal sFile As String) As Workbook
 		If Not File.Exists(sFile) Then Throw New FileNotFoundException("Excel cannot find " & sFile, sFile)
 		Console.WriteLine("Excel: Open " & sFile)
-		Return New Workbook
+		Return New Workbook(sFile)
 	End Function
 End Class
 
 Public Class Workbook
+	Private ReadOnly m_sFile As String
+
+	Friend Sub New(ByVal sFile As String)
+		m_sFile = sFile
+	End Sub
+
 	Public Sub RefreshAll()
 		Console.WriteLine("Excel: RefreshAll")
 	End Sub
 
+	''' <summary>Fails for a read-only file, as Excel does.</summary>
 	Public Sub Save()
+		If (File.GetAttributes(m_sFile) And FileAttributes.ReadOnly) <> 0 Then Throw New IOException(m_sFile & " is read-only.")
 		Console.WriteLine("Excel: Save")
 	End Sub
 
