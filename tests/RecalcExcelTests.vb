@@ -69,14 +69,7 @@ Public Class RecalcExcelTests
 
 	<Fact>
 	Public Sub The_log_holds_the_command_line()
-		Dim sLog As String = Path.Combine(Settings.NewFolder(), "recalc.log")
-		Using oSettings As New Settings
-			oSettings.SetValue("DDRecalcExcelLogfile", sLog)
-			Recalc(NewWorkbook())
-			Settings.SetShared(GetType(RecalcExcel), "m_bEnableLogging", False)
-		End Using
-		Dim sDaily As String = Path.Combine(Path.GetDirectoryName(sLog), "recalc-" & Date.Now.ToString("yyyyMMdd") & ".log")
-		Assert.Contains("====> " & Environment.CommandLine, File.ReadAllText(sDaily))
+		Assert.Contains("====> " & Environment.CommandLine, Settings.ReadLog("DDRecalcExcelLogfile", GetType(RecalcExcel), Sub() Recalc(NewWorkbook())))
 	End Sub
 
 	<Fact>

@@ -40,6 +40,17 @@ Public Class Settings
 		Return sFolder
 	End Function
 
+	''' <summary>Runs a program with the log file value sValue set; returns the day's log.</summary>
+	Public Shared Function ReadLog(ByVal sValue As String, ByVal oProgram As Type, ByVal oRun As Action) As String
+		Dim sLog As String = Path.Combine(NewFolder(), "trace.log")
+		Using oSettings As New Settings
+			oSettings.SetValue(sValue, sLog)
+			oRun()
+			SetShared(oProgram, "m_bEnableLogging", False)
+		End Using
+		Return File.ReadAllText(Path.Combine(Path.GetDirectoryName(sLog), "trace-" & Date.Now.ToString("yyyyMMdd") & ".log"))
+	End Function
+
 	''' <summary>Sets a private shared field of a program's class, such as a cached setting.</summary>
 	Public Shared Sub SetShared(ByVal oType As Type, ByVal sField As String, ByVal oValue As Object)
 		oType.GetField(sField, Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).SetValue(Nothing, oValue)

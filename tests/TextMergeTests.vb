@@ -136,13 +136,6 @@ Public Class TextMergeTests
 
 	<Fact>
 	Public Sub The_log_holds_the_command_line()
-		Dim sLog As String = Path.Combine(Settings.NewFolder(), "merge.log")
-		Using oSettings As New Settings
-			oSettings.SetValue("DDMergeLogfile", sLog)
-			DDMerge.Main(New String() {})
-			Settings.SetShared(GetType(DDMerge), "m_bEnableLogging", False)
-		End Using
-		Dim sDaily As String = Path.Combine(Path.GetDirectoryName(sLog), "merge-" & Date.Now.ToString("yyyyMMdd") & ".log")
-		Assert.Contains("====> " & Environment.CommandLine, File.ReadAllText(sDaily))
+		Assert.Contains("====> " & Environment.CommandLine, Settings.ReadLog("DDMergeLogfile", GetType(DDMerge), Sub() DDMerge.Main(New String() {})))
 	End Sub
 End Class
