@@ -2,7 +2,7 @@
 ' does not have. DDMerge compiles this file into its own namespace, so MsgMerge's OleDb names
 ' bind to these classes before its Imports. It reads what the driver reads: the Data Source
 ' folder, the table file named in the SELECT, that file's section of schema.ini in the folder
-' (Format, CharacterSet) and HDR (the first line names the columns).
+' (Format, CharacterSet); the first line names the columns (HDR=Yes).
 Imports System.Data
 Imports System.Data.Common
 Imports System.IO
@@ -11,13 +11,11 @@ Imports System.Text.RegularExpressions
 
 Public Class OleDbConnection
 	Friend ReadOnly Folder As String
-	Friend ReadOnly HasHeader As Boolean
 
 	Public Sub New(ByVal sConnection As String)
 		Dim oBuilder As New DbConnectionStringBuilder()
 		oBuilder.ConnectionString = sConnection
 		Folder = CStr(oBuilder("Data Source"))
-		HasHeader = Not Regex.IsMatch(CStr(oBuilder("Extended Properties")), "HDR\s*=\s*No", RegexOptions.IgnoreCase)
 	End Sub
 
 	Public Sub Open()
@@ -58,40 +56,24 @@ Public Class OleDbDataAdapter
 				ElseIf bSection AndAlso sLine.Contains("=") Then
 					Dim sKey As String = sLine.Substring(0, sLine.IndexOf("=")).Trim().ToUpper()
 					Dim sValue As String = sLine.Substring(sLine.IndexOf("=") + 1).Trim()
-					If sKey = "FORMAT" Then
-						Dim oMatch As Match = Regex.Match(sValue, "^Delimited\((.)\)$", RegexOptions.IgnoreCase)
-						If String.Compare(sValue, "TabDelimited", True) = 0 Then
-							sDelimiter = vbTab
-						ElseIf oMatch.Success Then
-							sDelimiter = oMatch.Groups(1).Value
-						End If
+					If sKey = "FORMAT" AndAlso String.Compare(sValue, "TabDelimited", True) = 0 Then
+						sDelimiter = vbTab
 					ElseIf sKey = "CHARACTERSET" AndAlso String.Compare(sValue, "UNICODE", True) = 0 Then
 						oEncoding = Encoding.Unicode
-					ElseIf sKey = "CHARACTERSET" AndAlso IsNumeric(sValue) Then
-						oEncoding = Encoding.GetEncoding(CInt(sValue))
 					End If
 				End If
 			Next
 		End If
 
 		Dim oTable As New DataTable(sTable)
-		Dim bFirst As Boolean = True
 		For Each sLine As String In File.ReadAllLines(Path.Combine(sFolder, sFile), oEncoding)
 			If sLine.Length = 0 Then Continue For
 			Dim aFields() As String = sLine.Split(New String() {sDelimiter}, StringSplitOptions.None)
-			For i As Integer = 0 To aFields.Length - 1
-				' A value in double quotes loses them, and a doubled quote inside stands for one.
-				If aFields(i).Length > 1 AndAlso aFields(i).StartsWith("""") AndAlso aFields(i).EndsWith("""") Then
-					aFields(i) = aFields(i).Substring(1, aFields(i).Length - 2).Replace("""""", """")
-				End If
-			Next
-			If bFirst Then
-				' Columns with no name in the header are called F1, F2 and so on, by position.
-				For i As Integer = 0 To aFields.Length - 1
-					oTable.Columns.Add(If(SelectCommand.Connection.HasHeader AndAlso aFields(i).Length > 0, aFields(i), "F" & (i + 1)), GetType(String))
+			If oTable.Columns.Count = 0 Then
+				For Each sColumn As String In aFields
+					oTable.Columns.Add(sColumn, GetType(String))
 				Next
-				bFirst = False
-				If SelectCommand.Connection.HasHeader Then Continue For
+				Continue For
 			End If
 			Dim oRow As DataRow = oTable.NewRow()
 			For i As Integer = 0 To Math.Min(aFields.Length, oTable.Columns.Count) - 1
