@@ -87,6 +87,8 @@ Public Class DornenoTraceListener
 				Else
 					Write(ex.Message, category)
 				End If
+			Else
+				m_StackFrame = Nothing
 			End If
 		Else
             Write(o.ToString, category)
@@ -112,6 +114,7 @@ Public Class DornenoTraceListener
 		' A message equal to the previous one is dropped. The last message is shared by all
 		' instances.
 		If String.Compare(m_sLastMessage, message) = 0 Then
+			m_StackFrame = Nothing
 			Return
 		End If
 		m_sLastMessage = message
@@ -149,7 +152,7 @@ Public Class DornenoTraceListener
 
 		buffer.Write((sWriteline & vbCrLf))
 		If WriteConsoleOut Then
-			Console.Write(sWriteline)
+			Console.Write(sWriteline & vbCrLf)
 		End If
 
 		' Cleared so the next trace call captures its own caller.
@@ -161,9 +164,9 @@ Public Class DornenoTraceListener
 			Try
 				' FileShare.Write lets other writers append at the same time. After six failed
 				' attempts, 10 ms apart, the line is lost.
-				Dim fout As FileStream = New FileStream(Path.Combine(TraceFilePath, sFilename), FileMode.Append, FileAccess.Write, FileShare.Write)
-				fout.Write(w, 0, w.Length)
-				fout.Close()
+				Using fout As FileStream = New FileStream(Path.Combine(TraceFilePath, sFilename), FileMode.Append, FileAccess.Write, FileShare.Write)
+					fout.Write(w, 0, w.Length)
+				End Using
 				Exit While
 			Catch
 				n = n + 1

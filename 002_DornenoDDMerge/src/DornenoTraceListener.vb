@@ -94,6 +94,8 @@ Public Class DornenoTraceListener
 				Else
 					Write(e.Message, category)
 				End If
+			Else
+				m_StackFrame = Nothing
 			End If
 		Else
 			' A Nothing object throws here.
@@ -119,7 +121,10 @@ Public Class DornenoTraceListener
 
 	Private Sub WriteLog(ByVal message As String, ByVal category As String)
 		'message, category, methodnaam
-		If String.Compare(m_sLastMessage, message) = 0 Then Exit Sub
+		If String.Compare(m_sLastMessage, message) = 0 Then
+			m_StackFrame = Nothing
+			Exit Sub
+		End If
 
 		m_sLastMessage = message
 
@@ -160,7 +165,7 @@ Public Class DornenoTraceListener
 
 		writer.Write(msgLine & ControlChars.NewLine)
 		If WriteConsoleOut Then
-			Console.Write(msgLine)
+			Console.Write(msgLine & ControlChars.NewLine)
 		End If
 
 		' Cleared so the next message captures its own caller.
@@ -169,15 +174,14 @@ Public Class DornenoTraceListener
 		' Characters outside code page 1252 are replaced.
 		Dim swBuffer() As Byte = System.Text.Encoding.GetEncoding(1252).GetBytes(writer.ToString())
 		Dim nIter As Integer = 0
-		Dim fsAppend As FileStream
 		' Tries up to 6 times, 10 ms apart, while another writer holds the file. After the last
 		' failure the message is lost without notice. FileShare.Write lets other processes append
 		' at the same time.
 		While (True)
 			Try
-				fsAppend = New FileStream(Path.Combine(TraceFilePath, sWriteFile), FileMode.Append, FileAccess.Write, FileShare.Write)
-				fsAppend.Write(swBuffer, 0, swBuffer.Length)
-				fsAppend.Close()
+				Using fsAppend As New FileStream(Path.Combine(TraceFilePath, sWriteFile), FileMode.Append, FileAccess.Write, FileShare.Write)
+					fsAppend.Write(swBuffer, 0, swBuffer.Length)
+				End Using
 			Catch
 				nIter += 1
 				If (nIter > 5) Then

@@ -53,7 +53,7 @@ Partial Public Class MsgMerge
     End Function
 
     <DllImport("user32.dll", EntryPoint:="GetWindowText", CharSet:=CharSet.Auto, SetLastError:=True)>
-    Private Shared Function GetWindowText(hwnd As IntPtr, lpString As String, cch As Integer) As Integer
+    Private Shared Function GetWindowText(hwnd As IntPtr, <MarshalAs(UnmanagedType.VBByRefStr)> ByRef lpString As String, cch As Integer) As Integer
     End Function
 
     <DllImport("user32.dll", EntryPoint:="GetWindowRect", SetLastError:=True)>
@@ -401,7 +401,7 @@ Partial Public Class MsgMerge
             If (hwndSibling.ToInt32 <> 0) Then
                 hwndInsp = hwndSibling
                 sInsp = Space(255)
-                Call GetWindowText(hwndInsp, sInsp, 512)
+                Call GetWindowText(hwndInsp, sInsp, Len(sInsp))
                 If (InStr(1, sInsp, sCaption, CompareMethod.Text) = 1) Then
                     Return hwndInsp
                 End If
@@ -552,7 +552,7 @@ Partial Public Class MsgMerge
         Dim sMergeName As String
         Dim sTargetText As String
 
-        Dim spaceChar As String = Convert.ToChar(168)
+        Dim spaceChar As String = Convert.ToChar(160)
 
         Try
             If (sInputText IsNot Nothing) AndAlso (sInputText.Length > 0) Then
@@ -640,12 +640,14 @@ Partial Public Class MsgMerge
             Dim oAdapter As OleDbDataAdapter = New OleDbDataAdapter()
 
             ' Retrieve records from table.
-            oConnection.Open()
-            oAdapter.SelectCommand = New OleDbCommand(sQuery, oConnection)
-            oAdapter.Fill(oDataSet, "Tab")
-            oConnection.Close()
-
-            File.Delete(sSchema)
+            Try
+                oConnection.Open()
+                oAdapter.SelectCommand = New OleDbCommand(sQuery, oConnection)
+                oAdapter.Fill(oDataSet, "Tab")
+            Finally
+                oConnection.Close()
+                File.Delete(sSchema)
+            End Try
 
             If (oDataSet.Tables.Count > 0) Then
                 Return (oDataSet.Tables(0))
@@ -680,7 +682,7 @@ Partial Public Class MsgMerge
         For i As Integer = 0 To sText.Length - 1
             Dim iCharacterCode As Integer = Convert.ToInt32(sText.Chars(i))
             'Filter on character codes
-            If (iCharacterCode > 127) AndAlso (iCharacterCode <> 168) Then
+            If (iCharacterCode > 127) AndAlso (iCharacterCode <> 160) Then
                 HtmlEncode = HtmlEncode & "&#" & Convert.ToInt32(sText.Chars(i)).ToString & ";"
             Else
                 HtmlEncode &= sText(i).ToString
@@ -721,8 +723,9 @@ Partial Public Class MsgMerge
                     'Create new message
                     HtmlEncode = HtmlEncode.Substring(0, iUrlStart) & sUrl & HtmlEncode.Substring(iUrlContentStart + 1, iUrlEnd - iUrlContentStart - 1) & "</a>" & HtmlEncode.Substring(iUrlEnd + 6)
                     ' The handled tag is cut from the original, so later searches there do not
-                    ' find it again.
+                    ' find it again; the next search there starts where it stood.
                     sMessageText = sMessageText.Substring(0, iOriginalUrlStart) & sMessageText.Substring(iOriginalUrlEnd + 6)
+                    iOriginalUrlStart -= 1
 
                 End If
 

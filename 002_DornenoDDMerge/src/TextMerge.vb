@@ -113,7 +113,7 @@ Public Class TextMerge
         Dim bMerge As Boolean
         Dim Data() As String
         Dim srData As StreamReader = Nothing
-        Dim swOutput As StreamWriter
+        Dim swOutput As StreamWriter = Nothing
         Dim iNoOfBlock As Integer = 0
         Dim sOutputLine As String
         Dim NoOfLabelsDown As String()
@@ -231,6 +231,8 @@ Public Class TextMerge
             MailMerge = True
         Catch ex As Exception
             WriteTrace(ex)
+            If srData IsNot Nothing Then srData.Close()
+            If swOutput IsNot Nothing Then swOutput.Close()
         End Try
     End Function
     Public Shared Function Evaluate(sExpression As String) As String

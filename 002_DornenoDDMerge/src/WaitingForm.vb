@@ -13,7 +13,7 @@ Public Class WaitingForm
 		Dim d As New WaitingForm
 		Dim r As Rectangle = Windows.Forms.Screen.PrimaryScreen.WorkingArea
 		Dim h As Integer = d.SetText()
-		Dim pt As New Point(10, r.Bottom - h - 10)
+		Dim pt As New Point(r.Left + 10, r.Bottom - h - 10)
 		' Beetje hacky: met de return parameter is er geen nette mogelijkheid om bij te sturen omdat rechthoek
 		' nu al door aanroeper wordt vastgelegd
 		If rect.HasValue AndAlso rect.HasValue Then

@@ -33,9 +33,9 @@ Public Class frmMain
 	Private Sub tmrTimer_Tick(ByVal sender As Object, ByVal e As System.EventArgs) Handles tmrTimer.Tick
 		If Not m_bInsideTimer Then
 			Try
+				m_bInsideTimer = True
 				UpdateStatus("DEFAULT", 10)
 				Application.DoEvents()
-				m_bInsideTimer = True
 
 				If m_DDMerge IsNot Nothing Then
 					If m_DDMerge.MergeText Then
@@ -58,9 +58,8 @@ Public Class frmMain
 	Public Sub UpdateStatus(ByVal sResID As String, ByVal iValue As Integer)
 		Try
 			Dim sStatus As String = DDMerge.GetResString(sResID)
-			' Or evaluates both sides, so a Nothing result goes to the Catch and the label keeps
-			' its previous text.
-			If sStatus Is Nothing Or sStatus.Length = 0 Then
+			' A resource that is missing or empty shows its ID.
+			If sStatus Is Nothing OrElse sStatus.Length = 0 Then
 				sStatus = sResID
 			End If
 			lblStatus.Text = sStatus
@@ -87,7 +86,7 @@ Public Class frmMain
 	Public Sub UpdateStatus(ByVal sResID As String)
 		Try
 			Dim sStatus As String = DDMerge.GetResString(sResID)
-			If sStatus Is Nothing Or sStatus.Length = 0 Then
+			If sStatus Is Nothing OrElse sStatus.Length = 0 Then
 				sStatus = sResID
 			End If
 			lblStatus.Text = sStatus
