@@ -83,7 +83,7 @@ Public Class DornenoTraceListener
 			If LogExceptions Then
 				Dim ex As Exception = CType(o, Exception)
 				If LogExceptionStackTrace Then
-					Write(ex.Message & "" & vbCrLf & ex.StackTrace, category)
+					Write(ex.Message & vbCrLf & ex.StackTrace, category)
 				Else
 					Write(ex.Message, category)
 				End If
@@ -145,12 +145,12 @@ Public Class DornenoTraceListener
 
 		Try
             ' If no frame or method is available, the caller column is left empty.
-            sWriteline = m_StackFrame.GetMethod().DeclaringType.Namespace & "." & m_StackFrame.GetMethod().DeclaringType.Name & "." & m_StackFrame.GetMethod().Name & "" & vbTab & vbTab
+            sWriteline = m_StackFrame.GetMethod().DeclaringType.Namespace & "." & m_StackFrame.GetMethod().DeclaringType.Name & "." & m_StackFrame.GetMethod().Name & vbTab & vbTab
 		Catch
 			sWriteline = ""
 		End Try
 
-		buffer.Write((sWriteline & vbCrLf))
+		buffer.Write(sWriteline & vbCrLf)
 		If WriteConsoleOut Then
 			Console.Write(sWriteline & vbCrLf)
 		End If
@@ -158,20 +158,20 @@ Public Class DornenoTraceListener
 		' Cleared so the next trace call captures its own caller.
 		m_StackFrame = Nothing
 
-		Dim w As Byte() = enc.GetBytes(buffer.ToString())
-		Dim n As Integer = 0
+		Dim aBytes As Byte() = enc.GetBytes(buffer.ToString())
+		Dim nFailures As Integer = 0
 		While True
 			Try
 				' FileShare.Write lets other writers append at the same time. After six failed
 				' attempts, 10 ms apart, the line is lost.
 				Using fout As FileStream = New FileStream(Path.Combine(TraceFilePath, sFilename), FileMode.Append, FileAccess.Write, FileShare.Write)
-					fout.Write(w, 0, w.Length)
+					fout.Write(aBytes, 0, aBytes.Length)
 				End Using
 				Exit While
 			Catch
-				n = n + 1
+				nFailures = nFailures + 1
 			End Try
-			If n > 5 Then
+			If nFailures > 5 Then
 				Exit While
 			End If
 			System.Threading.Thread.Sleep(10)

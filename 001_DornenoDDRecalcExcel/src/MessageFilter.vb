@@ -14,12 +14,12 @@ Friend Class MessageFilter
 	''' registered filter is discarded.
 	''' </summary>
 	Public Shared Sub Register()
-		Dim imf As IOleMessageFilter
-		Dim buffer As IOleMessageFilter
+		Dim newFilter As IOleMessageFilter
+		Dim oldFilter As IOleMessageFilter
 		
-		imf = New MessageFilter
-		buffer = Nothing
-		CoRegisterMessageFilter(imf, buffer)
+		newFilter = New MessageFilter
+		oldFilter = Nothing
+		CoRegisterMessageFilter(newFilter, oldFilter)
 	End Sub
 	
 	''' <summary>
@@ -27,10 +27,10 @@ Friend Class MessageFilter
 	''' after the last Excel call.
 	''' </summary>
 	Public Shared Sub Revoke()
-		Dim buffer As IOleMessageFilter
+		Dim oldFilter As IOleMessageFilter
 		
-		buffer = Nothing
-		CoRegisterMessageFilter(Nothing, buffer)
+		oldFilter = Nothing
+		CoRegisterMessageFilter(Nothing, oldFilter)
 	End Sub
 	
 	Private Function IOleMessageFilter_HandleInComingCall(ByVal dwCallType As Integer, ByVal hTaskCaller As IntPtr, ByVal dwTickCount As Integer, ByVal lpInterfaceInfo As IntPtr) As Integer Implements IOleMessageFilter.HandleInComingCall

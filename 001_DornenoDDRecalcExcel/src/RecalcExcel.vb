@@ -32,7 +32,7 @@ Public Class RecalcExcel
 	''' </summary>
 	Public Shared Sub WriteTrace(ByVal ex As Exception)
 		If m_bEnableLogging Then
-			Trace.Write(CObj(ex))
+			Trace.Write(ex)
 		End If
 	End Sub
 
@@ -167,19 +167,13 @@ Public Class RecalcExcel
 	Private Function FullRebuild() As Boolean
 		Dim bFull As Boolean = False
 		Try
-			Dim sTraceFull As String = String.Empty
+			Dim sCalculateFull As String = String.Empty
 			Dim oKey As RegistryKey
 			oKey = Registry.LocalMachine.OpenSubKey("SOFTWARE\Dorneno\Settings")
 			If Not oKey Is Nothing Then
-				sTraceFull = CType(oKey.GetValue("CalculateFull", String.Empty), String)
+				sCalculateFull = CType(oKey.GetValue("CalculateFull", String.Empty), String)
                 oKey.Close()
-                Dim iFull As Integer
-                If sTraceFull.Length <= 0 OrElse String.Compare("1", sTraceFull) <> 0 Then
-                    iFull = 0
-                Else
-                    iFull = 1
-                End If
-                bFull = iFull <> 0
+                bFull = sCalculateFull.Length > 0 AndAlso String.Compare("1", sCalculateFull) = 0
             End If
 		Catch
 		End Try
