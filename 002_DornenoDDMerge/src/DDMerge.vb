@@ -47,7 +47,7 @@ Public Class DDMerge
 	''' </summary>
 	Public Shared Sub WriteTrace(ByVal ex As Exception)
 		If m_bEnableLogging Then
-			Trace.Write(CObj(ex))
+			Trace.Write(ex)
 		End If
 	End Sub
 

@@ -89,7 +89,7 @@ Public Class DornenoTraceListener
 		If TypeOf o Is Exception Then
 			If LogExceptions Then
 				Dim e As Exception = DirectCast(o, Exception)
-				If LogExceptionStackTrace = True Then
+				If LogExceptionStackTrace Then
 					Write(e.Message & ControlChars.NewLine & e.StackTrace, category)
 				Else
 					Write(e.Message, category)
@@ -172,7 +172,7 @@ Public Class DornenoTraceListener
 		m_StackFrame = Nothing
 
 		' Characters outside code page 1252 are replaced.
-		Dim swBuffer() As Byte = System.Text.Encoding.GetEncoding(1252).GetBytes(writer.ToString())
+		Dim aBytes() As Byte = System.Text.Encoding.GetEncoding(1252).GetBytes(writer.ToString())
 		Dim nIter As Integer = 0
 		' Tries up to 6 times, 10 ms apart, while another writer holds the file. After the last
 		' failure the message is lost without notice. FileShare.Write lets other processes append
@@ -180,7 +180,7 @@ Public Class DornenoTraceListener
 		While (True)
 			Try
 				Using fsAppend As New FileStream(Path.Combine(TraceFilePath, sWriteFile), FileMode.Append, FileAccess.Write, FileShare.Write)
-					fsAppend.Write(swBuffer, 0, swBuffer.Length)
+					fsAppend.Write(aBytes, 0, aBytes.Length)
 				End Using
 			Catch
 				nIter += 1

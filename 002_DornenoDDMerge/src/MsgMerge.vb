@@ -486,16 +486,16 @@ Partial Public Class MsgMerge
         'find sent mail item
         Dim sItemSubject As String
         Dim dtTime As DateTime
-        Dim oItems As Object = Nothing
+        Dim oItem As Object = Nothing
         ' There are at most two passes, each checking the first and then the last item of the
         ' folder, with 1.5 seconds between them. Nothing is returned after the second miss. A
         ' Nothing subject matches any subject.
         For i As Integer = 0 To 1
             dtTime = DateTime.MinValue
             Try
-                oItems = oFolder.Items.GetFirst
-                dtTime = GetSentTime(oItems)
-                sItemSubject = oItems.Subject
+                oItem = oFolder.Items.GetFirst
+                dtTime = GetSentTime(oItem)
+                sItemSubject = oItem.Subject
             Catch
 
             End Try
@@ -504,12 +504,12 @@ Partial Public Class MsgMerge
             Else
                 'mail item should be latest item, but when not yet found try for 1 time and 1.5 secs extra sleep... may cause lockup prob!?)   
                 Try
-                    oItems = oFolder.Items.GetLast
-                    dtTime = GetSentTime(oItems)
-                    sItemSubject = oItems.Subject
+                    oItem = oFolder.Items.GetLast
+                    dtTime = GetSentTime(oItem)
+                    sItemSubject = oItem.Subject
                     If (dtTime < dtLastModifiedDate) OrElse ((sSubject IsNot Nothing) AndAlso (sItemSubject <> sSubject)) Then
                         Trace.WriteLine("Message could not be found")
-                        oItems = Nothing
+                        oItem = Nothing
                         If (i = 1) Then Return Nothing
                     Else
                         Trace.WriteLine("Found [" + sItemSubject + "] sent " + dtTime.ToString())
@@ -521,7 +521,7 @@ Partial Public Class MsgMerge
                 Thread.Sleep(1500)
             End If
         Next
-        Return oItems
+        Return oItem
     End Function
 
     Private Function GetSentTime(ByRef oMailItem As Object) As DateTime
@@ -694,9 +694,8 @@ Partial Public Class MsgMerge
         Dim iOriginalUrlStart As Integer = Nothing
         Dim iUrlEnd As Integer
         Dim iUrlContentStart As Integer
-        Dim iUrlContentEnd As Integer
         Dim sUrl As String
-        Dim iOrignalUrlContentStart As Integer
+        Dim iOriginalUrlContentStart As Integer
         Dim iOriginalUrlEnd As Integer
 
         Try
@@ -715,10 +714,10 @@ Partial Public Class MsgMerge
 
                     'Seek the first occurring tag start
                     iUrlContentStart = HtmlEncode.IndexOf("]", iUrlStart)
-                    iOrignalUrlContentStart = sMessageText.IndexOf("]", iOriginalUrlStart)
+                    iOriginalUrlContentStart = sMessageText.IndexOf("]", iOriginalUrlStart)
 
                     'Get url from original message
-                    sUrl = "<a href='" & sMessageText.Substring(iOriginalUrlStart + 5, iOrignalUrlContentStart - iOriginalUrlStart - 5) & "' target='_blank'>"
+                    sUrl = "<a href='" & sMessageText.Substring(iOriginalUrlStart + 5, iOriginalUrlContentStart - iOriginalUrlStart - 5) & "' target='_blank'>"
 
                     'Create new message
                     HtmlEncode = HtmlEncode.Substring(0, iUrlStart) & sUrl & HtmlEncode.Substring(iUrlContentStart + 1, iUrlEnd - iUrlContentStart - 1) & "</a>" & HtmlEncode.Substring(iUrlEnd + 6)
@@ -754,16 +753,16 @@ Partial Public Class MsgMerge
                 Return Nothing
             End If
 
-            ' 2. Optain the window title which must be used (normaly the Outlook mail window)
+            ' Obtain the window title which must be used (normally the Outlook mail window)
             Dim windowTitle As String = mailItem.GetInspector.Caption
 
-            ' 3. Handle en positie van het venster te verkrijgen
+            ' Handle en positie van het venster te verkrijgen
             Dim hwnd = FindWindow(Nothing, windowTitle)
             If hwnd = IntPtr.Zero Then
                 Return Nothing
             End If
 
-            ' 4. Ophalen van windows-rectangle geometry
+            ' Ophalen van windows-rectangle geometry
             Dim windowRect As RECT
             If GetWindowRect(hwnd, windowRect) Then
                 ' RECT holds edges, while Rectangle needs a size. For example, Left 100 and

@@ -84,7 +84,7 @@ Public Class TextMerge
     End Function
 
     Private Shared Function ReadRecords(sr As StreamReader, iRecords As Integer, ByRef iNoOfRead As Integer) As String()
-        Dim sRecords() As String = CType(Nothing, String())
+        Dim sRecords() As String = Nothing
         Dim sCurrentRecord As String = String.Empty
         Dim i As Integer = 0
         ReadRecords = Nothing

@@ -16,7 +16,7 @@ Public Class WaitingForm
 		Dim pt As New Point(r.Left + 10, r.Bottom - h - 10)
 		' Beetje hacky: met de return parameter is er geen nette mogelijkheid om bij te sturen omdat rechthoek
 		' nu al door aanroeper wordt vastgelegd
-		If rect.HasValue AndAlso rect.HasValue Then
+		If rect.HasValue Then
 			If rect.Value.Bottom < pt.Y Then
 				pt.Y = rect.Value.Bottom
 			End If
